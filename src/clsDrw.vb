@@ -309,7 +309,7 @@ Public Class clsDrw
                 bNum1(j) = cmd(10)
                 bNum(j) = cmd(10)
 
-                If UsbNo = bNum1(j) Then
+                If UsbNo - 1 = bNum1(j) Then
                     CntIDNo = CntIDNo + 1
                 End If
             Next
@@ -341,7 +341,7 @@ Public Class clsDrw
             DevM(8) = cmd(9)
             DevM(9) = cmd(10)
             'ID
-            DevM(9) = CByte(ID)
+            DevM(9) = CByte(ID - 1)
             myHid.RWHid(DevM, 0, MS, cmdlength, DevNo, hNum(0), exitCode)
         Catch myD
             exitCode = 9

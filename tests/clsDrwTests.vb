@@ -50,9 +50,9 @@ Public Class clsDrwTests
     Public Sub DrwIDSetWritesANewIDIntoTheOnlyDrawer()
         Dim exitCode As Integer
         SetDrawers(A)
-        Call New clsDrw().DrwIDSet(2, 7, exitCode)
+        Call New clsDrw().DrwIDSet(3, 7, exitCode)
         Assert.Equal(0, exitCode)
-        Assert.Equal({"0102030405060708 07 00 00010203040506070807"}, Drawers())
+        Assert.Equal({"0102030405060708 06 00 00010203040506070806"}, Drawers())
     End Sub
 
     <Fact>
@@ -94,7 +94,7 @@ Public Class clsDrwTests
     Public Sub DrwIDSetGives9AndChangesNothingWithTwoDrawers()
         Dim exitCode As Integer
         SetDrawers(A, A)
-        Call New clsDrw().DrwIDSet(2, 7, exitCode)
+        Call New clsDrw().DrwIDSet(3, 7, exitCode)
         Assert.Equal(9, exitCode)
         Assert.Equal({A, A}, Drawers())
     End Sub
