@@ -399,6 +399,7 @@ Public Class clsDrw
 
                 myHid.RWHid(cmd, 1, MS, cmdlength, j, hNum(j), exitCode)
                 ' Only bytes 2 to 9 are used here, so the ID byte is not part of the serial text.
+                SeNo(j) = ""
                 For Cnt = 0 To 7
                     SeNo(j) = SeNo(j) + cmd(Cnt + 2).ToString
                 Next
@@ -408,8 +409,7 @@ Public Class clsDrw
             Next
             Dim IDSeNo As New clsIDSeNo
             IDSeNo.ID = bNum1
-            ' The stored entry refers to the caller's SeNo array itself, not to a copy.
-            IDSeNo.SeNo = SeNo
+            IDSeNo.SeNo = SeNo.Clone()
             IDSeNo.DevANum = hNum1
             Me.lstIDSeNo.Add(IDSeNo)
         Catch myD

@@ -22,10 +22,13 @@ Public Class clsDrwTests
         Dim ids(1) As Integer, seNo(1) As String, exitCode As Integer
         SetDrawers(A, "A0B0C0D0E0F00010 05 00")
         drw.DrwIDSeNoGet(ids, seNo, exitCode)
+        SetDrawers(B, A)
+        drw.DrwIDSeNoGet(ids, seNo, exitCode)
         Assert.Equal(0, exitCode)
-        Assert.Equal({2, 5}, ids)
-        Assert.Equal({"12345678", "160176192208224240016"}, seNo)
-        Assert.Single(drw.lstIDSeNo)
+        Assert.Equal({5, 2}, ids)
+        Assert.Equal({"1718192021222324", "12345678"}, seNo)
+        Assert.Equal({"12345678", "160176192208224240016"}, drw.lstIDSeNo(0).SeNo)
+        Assert.Equal(2, drw.lstIDSeNo.Count)
     End Sub
 
     <Fact>
