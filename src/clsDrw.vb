@@ -7,8 +7,6 @@ Public Class clsDrw
     Private myHid As New clsHid
     Public lstIDSeNo As New List(Of clsIDSeNo)
 
-    Private cmdList As New List(Of Byte)
-
     Public Sub MsgDrawer(ByVal USBNo As String)
         Dim cmdlength, k As Integer
         Dim cmd(9) As Byte
@@ -31,9 +29,7 @@ Public Class clsDrw
         ' Integer.Parse throws on non-numeric or empty USBNo, and this method has no Try, so the
         ' exception reaches the caller.
         k = Integer.Parse(USBNo)
-        With cmdList
-            myHid.RWHid(cmd, 0, MS, cmdlength, k, timeout, DevANum)
-        End With
+        myHid.RWHid(cmd, 0, MS, cmdlength, k, timeout, DevANum)
     End Sub
 
     ''' <summary>
@@ -51,10 +47,8 @@ Public Class clsDrw
         cmd(0) = 0
 
         k = Integer.Parse(USBNo)
-        With cmdList
-            myHid.tSleep = tSleep
-            myHid.RWHid(cmd, 1, StatusText, cmdlength, k, stFlag, DevANum)
-        End With
+        myHid.tSleep = tSleep
+        myHid.RWHid(cmd, 1, StatusText, cmdlength, k, stFlag, DevANum)
     End Sub
 
     Public Sub MsgDrwOpt(ByVal USBNo As String, ByVal stFlag As Integer)
@@ -76,9 +70,7 @@ Public Class clsDrw
         cmd(8) = 1
         cmd(9) = 0
         k = Integer.Parse(USBNo)
-        With cmdList
-            myHid.RWHid(cmd, 0, MS, cmdlength, k, stFlag, DevANum)
-        End With
+        myHid.RWHid(cmd, 0, MS, cmdlength, k, stFlag, DevANum)
     End Sub
 
     Public Sub DrwOpenStat(ByVal ID As Integer, ByVal StFlg As Integer, ByRef exitCode As Integer)
