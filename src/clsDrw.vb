@@ -12,7 +12,6 @@ Public Class clsDrw
         Dim cmd(9) As Byte
         Dim MS As String = ""
         k = 0
-        Dim hNum(128) As Integer
         Dim timeout As Integer = 0
         Dim DevANum As Integer = 0
 
@@ -39,9 +38,7 @@ Public Class clsDrw
     Public Sub MsgStatus(ByVal USBNo As String, ByRef StatusText As String, ByVal stFlag As Integer, ByVal tSleep As Integer)
         Dim k, cmdlength As Integer
         Dim cmd(12) As Byte
-        Dim hNum() As Integer
         k = 0
-        hNum = New Integer(128) {}
         Dim DevANum As Integer = 0
 
         cmd(0) = 0
@@ -56,7 +53,6 @@ Public Class clsDrw
         Dim cmd(9) As Byte
         Dim MS As String = ""
         k = 0
-        Dim hNum(128) As Integer
         Dim DevANum As Integer = 0
 
         cmd(0) = 3
