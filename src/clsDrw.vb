@@ -79,7 +79,6 @@ Public Class clsDrw
         Dim SeNo(15) As String
         Dim i, j, Cnt, k1 As Integer
         Dim CntHid As IntPtr
-        Dim myD As Exception
         Dim bNum(15) As Integer
         Dim bNum1(15) As Integer
         Dim SeNoCnt As Integer
@@ -225,7 +224,7 @@ Public Class clsDrw
                     Exit Sub
                 End If
             End If
-        Catch myD
+        Catch ex As Exception
             exitCode = 9
         End Try
     End Sub
@@ -240,7 +239,6 @@ Public Class clsDrw
         Dim SeNo(15) As String
         Dim i, j, Cnt, CntIDNo, DevNo As Integer
         Dim CntHid As IntPtr
-        Dim myD As Exception
         Dim bNum(15) As Integer
         Dim bNum1(15) As Integer
         bNum(0) = 255
@@ -331,7 +329,7 @@ Public Class clsDrw
             'ID
             DevM(9) = CByte(ID - 1)
             myHid.RWHid(DevM, 0, MS, cmdlength, DevNo, hNum(0), exitCode)
-        Catch myD
+        Catch ex As Exception
             exitCode = 9
         End Try
     End Sub
@@ -350,7 +348,6 @@ Public Class clsDrw
         Dim hNum1(128) As Integer
         Dim i As Integer
         Dim CntHid As IntPtr
-        Dim myD As Exception
         Dim bNum1(15) As Integer
         bNum1(0) = 255
         bNum1(1) = 255
@@ -400,7 +397,7 @@ Public Class clsDrw
             IDSeNo.SeNo = SeNo.Clone()
             IDSeNo.DevANum = hNum1
             Me.lstIDSeNo.Add(IDSeNo)
-        Catch myD
+        Catch ex As Exception
             exitCode = 9
         End Try
     End Sub
